@@ -33,9 +33,9 @@ Public Class UniRecp
         Dim realurl As String = ""
         ' Any tmode other than "0", including empty or Nothing, selects the second host.
         If tmode = "0" Then
-            realurl = "https://epostw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.FirstHostUrl
         Else
-            realurl = "https://eposw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.SecondHostUrl
         End If
 
         Dim res As HttpWebResponse = Nothing
@@ -107,9 +107,9 @@ Public Class UniRecp
     Public Function GetRecpno(ByVal tmode As String, ByVal SELLERID As String, ByVal POSID As String, ByVal POSSN As String) As String
         Dim realurl As String = ""
         If tmode = "0" Then
-            realurl = "https://epostw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.FirstHostUrl
         Else
-            realurl = "https://eposw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.SecondHostUrl
         End If
 
         Dim res As HttpWebResponse = Nothing
@@ -168,9 +168,9 @@ Public Class UniRecp
     Public Function GetRecpnoNext(ByVal tmode As String, ByVal SELLERID As String, ByVal POSID As String, ByVal POSSN As String) As String
         Dim realurl As String = ""
         If tmode = "0" Then
-            realurl = "https://epostw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.FirstHostUrl
         Else
-            realurl = "https://eposw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.SecondHostUrl
         End If
 
         Dim res As HttpWebResponse = Nothing
@@ -233,9 +233,9 @@ Public Class UniRecp
 
         Dim realurl As String = ""
         If tmode = "0" Then
-            realurl = "https://epostw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.FirstHostUrl
         Else
-            realurl = "https://eposw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.SecondHostUrl
         End If
 
         Dim res As HttpWebResponse = Nothing
@@ -284,9 +284,9 @@ Public Class UniRecp
 
         Dim realurl As String = ""
         If tmode = "0" Then
-            realurl = "https://epostw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.FirstHostUrl
         Else
-            realurl = "https://eposw.einvoice.com.tw/GetInvoiceXML.ashx"
+            realurl = My.Settings.SecondHostUrl
         End If
 
         Dim res As HttpWebResponse = Nothing

@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://epostw.einvoice.com.tw/GetInvoiceXML.ashx")> _
+        Public ReadOnly Property FirstHostUrl() As String
+            Get
+                Return CType(Me("FirstHostUrl"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://eposw.einvoice.com.tw/GetInvoiceXML.ashx")> _
+        Public ReadOnly Property SecondHostUrl() As String
+            Get
+                Return CType(Me("SecondHostUrl"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
