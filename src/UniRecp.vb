@@ -76,20 +76,22 @@ Public Class UniRecp
             requestStream.Close()
 
 
-            Dim response As HttpWebResponse = req.GetResponse()
+            Using response As HttpWebResponse = req.GetResponse()
 
-            ' Only 200 yields the body. Other 2xx replies fall through to the empty result.
-            If response.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As Stream = response.GetResponseStream()
-                str = New StreamReader(responseStream).ReadToEnd()
-                Return str
+                ' Only 200 yields the body. Other 2xx replies fall through to the empty result.
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As Stream = response.GetResponseStream()
+                    str = New StreamReader(responseStream).ReadToEnd()
+                    Return str
 
-            End If
+                End If
+            End Using
 
         Catch ex As WebException
             ' Only WebException is caught, and its full text is returned in place of a response.
             ' Callers must tell this apart from service XML. GetResponse raises WebException for
             ' 4xx and 5xx replies, so those also arrive here as exception text.
+            ex.Response?.Close()
             Return ex.ToString()
         End Try
         ' Reached only when the reply is a success status other than 200. The caller then gets an
@@ -145,16 +147,18 @@ Public Class UniRecp
             requestStream.Close()
 
 
-            Dim response As HttpWebResponse = req.GetResponse()
+            Using response As HttpWebResponse = req.GetResponse()
 
-            If response.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As Stream = response.GetResponseStream()
-                str = New StreamReader(responseStream).ReadToEnd()
-                Return str
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As Stream = response.GetResponseStream()
+                    str = New StreamReader(responseStream).ReadToEnd()
+                    Return str
 
-            End If
+                End If
+            End Using
 
         Catch ex As WebException
+            ex.Response?.Close()
             Return ex.ToString()
         End Try
         Return str
@@ -206,16 +210,18 @@ Public Class UniRecp
             requestStream.Close()
 
 
-            Dim response As HttpWebResponse = req.GetResponse()
+            Using response As HttpWebResponse = req.GetResponse()
 
-            If response.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As Stream = response.GetResponseStream()
-                str = New StreamReader(responseStream).ReadToEnd()
-                Return str
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As Stream = response.GetResponseStream()
+                    str = New StreamReader(responseStream).ReadToEnd()
+                    Return str
 
-            End If
+                End If
+            End Using
 
         Catch ex As WebException
+            ex.Response?.Close()
             Return ex.ToString()
         End Try
         Return str
@@ -260,16 +266,18 @@ Public Class UniRecp
             requestStream.Close()
 
 
-            Dim response As HttpWebResponse = req.GetResponse()
+            Using response As HttpWebResponse = req.GetResponse()
 
-            If response.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As Stream = response.GetResponseStream()
-                str = New StreamReader(responseStream).ReadToEnd()
-                Return str
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As Stream = response.GetResponseStream()
+                    str = New StreamReader(responseStream).ReadToEnd()
+                    Return str
 
-            End If
+                End If
+            End Using
 
         Catch ex As WebException
+            ex.Response?.Close()
             Return ex.ToString()
         End Try
         Return str
@@ -312,16 +320,18 @@ Public Class UniRecp
             requestStream.Close()
 
 
-            Dim response As HttpWebResponse = req.GetResponse()
+            Using response As HttpWebResponse = req.GetResponse()
 
-            If response.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As Stream = response.GetResponseStream()
-                str = New StreamReader(responseStream).ReadToEnd()
-                Return str
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As Stream = response.GetResponseStream()
+                    str = New StreamReader(responseStream).ReadToEnd()
+                    Return str
 
-            End If
+                End If
+            End Using
 
         Catch ex As WebException
+            ex.Response?.Close()
             Return ex.ToString()
         End Try
         Return str
