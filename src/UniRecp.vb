@@ -41,10 +41,10 @@ Public Class UniRecp
         Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
-        ' 3072 is the SecurityProtocolType.Tls12 flag. ServicePointManager is process-wide, so
+        ' ServicePointManager is process-wide, so
         ' this replaces the protocol set for every later HTTPS connection in the host process, not
         ' just this request.
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim strgbk As String = ""
         strgbk = "<?xml version='1.0' encoding='utf-8'?>"
@@ -117,7 +117,7 @@ Public Class UniRecp
         Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim strgbk As String = ""
         strgbk = "<?xml version='1.0' encoding='utf-8'?>"
@@ -180,7 +180,7 @@ Public Class UniRecp
         Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Dim strgbk As String = ""
         strgbk = "<?xml version='1.0' encoding='utf-8'?>"
@@ -247,7 +247,7 @@ Public Class UniRecp
         Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Try
 
@@ -300,7 +300,7 @@ Public Class UniRecp
         Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
-        System.Net.ServicePointManager.SecurityProtocol = 3072
+        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         Try
 
