@@ -1,9 +1,6 @@
 Imports System
 Imports System.Text
 Imports System.Net
-Imports System.Net.Security
-Imports System.Security.Cryptography.X509Certificates
-Imports System.Security.Principal
 Imports System.IO
 
 ''' <summary>
@@ -38,7 +35,6 @@ Public Class UniRecp
             realurl = My.Settings.SecondHostUrl
         End If
 
-        Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
         ' ServicePointManager is process-wide, so
@@ -114,7 +110,6 @@ Public Class UniRecp
             realurl = My.Settings.SecondHostUrl
         End If
 
-        Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
@@ -177,7 +172,6 @@ Public Class UniRecp
             realurl = My.Settings.SecondHostUrl
         End If
 
-        Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
@@ -244,7 +238,6 @@ Public Class UniRecp
             realurl = My.Settings.SecondHostUrl
         End If
 
-        Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
@@ -297,7 +290,6 @@ Public Class UniRecp
             realurl = My.Settings.SecondHostUrl
         End If
 
-        Dim res As HttpWebResponse = Nothing
         Dim str As String = ""
 
         System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
